@@ -193,6 +193,20 @@ Partial Public Class HDPatch
 
     End Sub
 
+    Private Sub PatchAllHeaders()
+        ToggleControls(False)
+
+        PBar.Visible = True
+        lblSeqHeaderCount.Visible = True
+        lblHeaders.Visible = True
+
+        SeqCount = 0
+        TimerStart = Now
+        Me.Cursor = Cursors.WaitCursor
+
+        MPGPatcher.PatchAllSequenceHeaders()
+    End Sub
+
     Private Sub PatchUpdate(ByVal PctComplete As Integer)
         ' SeqCount counts update callbacks and is reported as the number of patched headers.
         SeqCount += 1
