@@ -38,15 +38,16 @@ Public Class FormTests
     <Fact>
     Public Sub PresetsFillTheFields()
         Using form As New HDPatch
+            Dim fields = Function() New String() {form.tbVSize.Text, form.cbFrameRate.SelectedIndex.ToString(), form.cbFirstHeaderOnly.Checked.ToString()}
             form.mnu720pPre.PerformClick()
-            Assert.Equal({"1080", "3", "True"}, {form.tbVSize.Text, form.cbFrameRate.SelectedIndex.ToString(), form.cbFirstHeaderOnly.Checked.ToString()})
+            Assert.Equal({"1080", "3", "True"}, fields())
             form.mnuFix1088.PerformClick()
-            Assert.Equal({"1080", "3", "False"}, {form.tbVSize.Text, form.cbFrameRate.SelectedIndex.ToString(), form.cbFirstHeaderOnly.Checked.ToString()})
+            Assert.Equal({"1080", "3", "False"}, fields())
             form.mnu720pPost.PerformClick()
-            Assert.Equal({"720", "6", "True"}, {form.tbVSize.Text, form.cbFrameRate.SelectedIndex.ToString(), form.cbFirstHeaderOnly.Checked.ToString()})
+            Assert.Equal({"720", "6", "True"}, fields())
             form.mnuFix1088.PerformClick()
             form.mnu720pPostMPEG.PerformClick()
-            Assert.Equal({"720", "6", "True"}, {form.tbVSize.Text, form.cbFrameRate.SelectedIndex.ToString(), form.cbFirstHeaderOnly.Checked.ToString()})
+            Assert.Equal({"720", "6", "True"}, fields())
         End Using
     End Sub
 

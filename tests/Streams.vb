@@ -20,11 +20,7 @@ Friend Module Streams
     End Function
 
     Public Function Fill(ByVal length As Integer, ByVal value As Byte) As Byte()
-        Dim b(length - 1) As Byte
-        For i As Integer = 0 To length - 1
-            b(i) = value
-        Next
-        Return b
+        Return Enumerable.Repeat(value, length).ToArray()
     End Function
 
     Private Function Word(ByVal w As Long) As Byte()
