@@ -255,7 +255,7 @@ Partial Public Class HDPatch
         ' HV001I01.IFO and HV001I01.BUP. The IFO is handled first, so if only the BUP is missing
         ' the IFO has already been written when the exception is raised.
         For Each IFOPath As String In New String() {fi.FullName.Replace("T01.EVO", "I01.IFO"), fi.FullName.Replace("T01.EVO", "I01.BUP")}
-            If IO.File.Exists(IFOPath) Then
+            If IFOPath <> fi.FullName AndAlso IO.File.Exists(IFOPath) Then
                 Dim fn As Integer
                 fn = FreeFile()
                 FileOpen(fn, IFOPath, OpenMode.Binary, OpenAccess.ReadWrite, OpenShare.LockWrite)

@@ -32,6 +32,13 @@ Public Class FormTests
             File.Delete(bup)
             Dim ex As Exception = Assert.Throws(Of TargetInvocationException)(Sub() patchIFO.Invoke(form, Nothing)).InnerException
             Assert.StartsWith("Can't find IFO/BUP files for HV001T01.EVO", ex.Message)
+
+            ' Any other part of the title is refused and keeps its own bytes.
+            Dim part2() As Byte = ProgramStream(1)
+            form.FileDialog.FileName = WriteFile("HV001T02.EVO", part2)
+            ex = Assert.Throws(Of TargetInvocationException)(Sub() patchIFO.Invoke(form, Nothing)).InnerException
+            Assert.StartsWith("Can't find IFO/BUP files for HV001T02.EVO", ex.Message)
+            Assert.Equal(part2, File.ReadAllBytes(form.FileDialog.FileName))
         End Using
     End Sub
 
