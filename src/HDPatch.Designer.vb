@@ -164,7 +164,7 @@ Partial Public Class HDPatch
         '
         Me.cbAspectRatio.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList
         Me.cbAspectRatio.Enabled = False
-        Me.cbAspectRatio.Items.AddRange(New Object() {"1:1", "4:3", "16:9"})
+        Me.cbAspectRatio.Items.AddRange(New Object() {"1:1", "4:3", "16:9", "2.21:1"})
         Me.cbAspectRatio.Location = New System.Drawing.Point(208, 80)
         Me.cbAspectRatio.Name = "cbAspectRatio"
         Me.cbAspectRatio.Size = New System.Drawing.Size(104, 21)

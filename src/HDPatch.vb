@@ -27,6 +27,7 @@ Partial Public Class HDPatch
         AR1x1 = 1
         AR4x3 = 2
         AR16x9 = 3
+        AR221x1 = 4
     End Enum
 
     Public Enum eFrameRate As Byte

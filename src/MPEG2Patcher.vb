@@ -202,7 +202,7 @@ Public Class SequenceHeader
   ''' <summary>
   ''' These arrays are indexed by the raw header code, so entry 0 stands for code 0.
   ''' </summary>
-  Private ARValue() As String = {"forbidden", "1:1", "4:3", "16:9"}
+  Private ARValue() As String = {"forbidden", "1:1", "4:3", "16:9", "2.21:1"}
   Private FRValue() As String = {"forbidden", "23.97", "24", "25", "29.97", _
                                  "30", "50", "59.94", "60"}
 #End Region

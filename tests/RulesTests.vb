@@ -19,6 +19,9 @@ Public Class RulesTests
         Assert.Throws(Of Exception)(Sub() seqHeader.FrameRate = 9)
         Assert.Throws(Of Exception)(Sub() seqHeader.BitRate = 0)
         Assert.Equal(value, seqHeader.GetValue())
+
+        seqHeader.AspectRatio = 4
+        Assert.Equal("720x480, 2.21:1, 29.97fps, 8000000bps", seqHeader.ToString())
     End Sub
 
     <Fact>
