@@ -109,6 +109,8 @@ Partial Public Class HDPatch
             Me.Cursor = Cursors.Default
             MsgBox("Initialization Error: " & ex.Message, MsgBoxStyle.Critical, "HDPatch Error")
             Logger.Log(ex.ToString)
+            mnuFile.Enabled = True
+            btnOpenFile.Enabled = True
         End Try
     End Sub
 
