@@ -373,8 +373,8 @@ Public Class SequenceHeader
       '11 1111 1111 1111 1111 => 262143 => 104,857,200 bps (104.8 Mbps)
       If Value > 0 And Value / 400 < 262144 Then
         ' Value / 400 is a Double, so CInt rounds to the nearest 400 bps unit rather than
-        ' truncating.
-        Dim br As Integer = CInt(Value / 400)
+        ' truncating, up to the 18-bit maximum of 262143.
+        Dim br As Integer = Math.Min(CInt(Value / 400), 262143)
         ' The 18-bit unit count is split: the upper 9 bits go to bit_rate2 and the low 9 bits to
         ' bit_rate1. For example, 8,000,000 bps gives br = 20000 = 39 × 512 + 32, so bit_rate2 is
         ' 39 and bit_rate1 is 32.
