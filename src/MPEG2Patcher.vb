@@ -465,7 +465,7 @@ Public Class PESHeader
       ' Indexes 0-1 now hold the big-endian length field in little-endian order. The 6 covers the
       ' start code, stream id and length field themselves, so a field of 2028 gives a packet
       ' length of 2034.
-      Me.PESPacketLength = System.Int32.Parse(BitConverter.ToUInt16(pshdr, 0).ToString()) + 6
+      Me.PESPacketLength = BitConverter.ToUInt16(pshdr, 0) + 6
 
       If Me.IsAudioStream Or Me.IsVideoStream Or Me.PESStreamID = &HBD Then
         ' These stream ids carry the optional header: byte 8 is its data length after 9 fixed
@@ -600,7 +600,7 @@ Public Class SystemHeader
     ' Bytes 4-5 are a big-endian count of the bytes after them, and HeaderLength adds the 6 bytes
     ' of start code and length. The start code is not checked here, so callers test IsSystemHeader
     ' first.
-    Me.SystemHeaderLength = System.Int32.Parse(BitConverter.ToUInt16(shdr, 0).ToString())
+    Me.SystemHeaderLength = BitConverter.ToUInt16(shdr, 0)
 
   End Sub
 
